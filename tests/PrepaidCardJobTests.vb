@@ -7,6 +7,7 @@ Public Class PrepaidCardJobTests
     Implements IDisposable
 
     Private Const NotFoundText As String = "ไม่พบบัตรหมายเลขนี้"
+    Private Const NotToppedUpText As String = "บัตรยังไม่มีการเติมเงินเลย ทำให้ไม่สามารถทำการคืนเงินได้ กรุณาตรวจสอบบัตรอีกครั้ง"
     Private ReadOnly clsVariable As New ClassGlobalVariable
     Private resultText As String
 
@@ -54,6 +55,22 @@ Public Class PrepaidCardJobTests
         Return RefillOrReturnAmountInPrepaidCardProcess(clsVariable, amount, prepaidType, 3, cardInfo.iCardProductLevelID, 9, cardInfo, resultText)
     End Function
 
+    'UDID, status and balance of a card, for comparing in one assertion
+    Private Shared Function State(ByVal cardInfo As Data_PrepaidCardInfo) As Tuple(Of String, Integer, Decimal)
+        Return Tuple.Create(cardInfo.szCardUDID, cardInfo.iCardStatus, cardInfo.fCurrentAmount)
+    End Function
+
+    Private Sub SetStatus(ByVal cardID As Integer, ByVal shopID As Integer, ByVal cardStatus As Integer)
+        Dim transaction As MySqlTransaction = clsVariable.POSConn.BeginTransaction()
+        PrepaidCardSQL.UpdatePrepaidCardStatus(clsVariable.POSDBUtil, clsVariable.POSConn, transaction, cardID, shopID, cardStatus, FormatDateTimeForMySQL(Date.Now), 1)
+        transaction.Commit()
+    End Sub
+
+    'Every value of every row, row after row, as Decimal
+    Private Function Decimals(ByVal sql As String) As Decimal()
+        Return Rows(sql).Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray.Select(Function(v) CDec(v))).ToArray()
+    End Function
+
     Private Function Rows(ByVal sql As String) As DataTable
         Return clsVariable.POSDBUtil.List(sql, clsVariable.POSConn)
     End Function
@@ -94,7 +111,7 @@ Public Class PrepaidCardJobTests
         Dim cardInfo As Data_PrepaidCardInfo = Find("J3-A")
         Assert.True(CheckValidForRefillOrReturnAmount(clsVariable, ePrepaidHistoryType.CardTopup, cardInfo, resultText))
         Assert.False(CheckValidForRefillOrReturnAmount(clsVariable, ePrepaidHistoryType.CardWriteOff, cardInfo, resultText))
-        Assert.Equal("บัตรยังไม่มีการเติมเงินเลย ทำให้ไม่สามารถทำการคืนเงินได้ กรุณาตรวจสอบบัตรอีกครั้ง", resultText)
+        Assert.Equal(NotToppedUpText, resultText)
     End Sub
 
     <Fact>
@@ -105,13 +122,13 @@ Public Class PrepaidCardJobTests
         Dim udid As String = cardInfo.szCardUDID
         Assert.True(Change(cardInfo, 100, ePrepaidHistoryType.CardTopup), resultText)
 
-        Assert.Equal(Tuple.Create(udid, CInt(ePrepaidCardStatus.InUsed), 600D), Tuple.Create(cardInfo.szCardUDID, cardInfo.iCardStatus, cardInfo.fCurrentAmount))
+        Assert.Equal(Tuple.Create(udid, CInt(ePrepaidCardStatus.InUsed), 600D), State(cardInfo))
         Dim stored As Data_PrepaidCardInfo = Find("J4-A")
-        Assert.Equal(Tuple.Create(udid, CInt(ePrepaidCardStatus.InUsed), 600D), Tuple.Create(stored.szCardUDID, stored.iCardStatus, stored.fCurrentAmount))
+        Assert.Equal(Tuple.Create(udid, CInt(ePrepaidCardStatus.InUsed), 600D), State(stored))
         Assert.Equal(36, udid.Length)
         Assert.Equal(1, Count("PrepaidCard_AmountDetailFront", udid))
-        Dim history As DataTable = Rows("Select Amount, PreviousAmount, SessionID, SessionComputerID From PrepaidCardHistoryFront Where CardUDID = '" & udid & "' Order By PreviousAmount")
-        Assert.Equal({500D, 0D, 7D, 3D, 100D, 500D, 7D, 3D}, history.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray.Select(Function(v) CDec(v))).ToArray())
+        Assert.Equal({500D, 0D, 7D, 3D, 100D, 500D, 7D, 3D}, _
+                     Decimals("Select Amount, PreviousAmount, SessionID, SessionComputerID From PrepaidCardHistoryFront Where CardUDID = '" & udid & "' Order By PreviousAmount"))
     End Sub
 
     <Fact>
@@ -124,9 +141,9 @@ Public Class PrepaidCardJobTests
         Assert.Equal(Tuple.Create(CInt(ePrepaidCardStatus.InUsed), 300D), Tuple.Create(Find("J5-A").iCardStatus, Find("J5-A").fCurrentAmount))
 
         Assert.True(Change(cardInfo, 300, ePrepaidHistoryType.CardReturnAmount), resultText)
-        Assert.Equal(Tuple.Create("", CInt(ePrepaidCardStatus.Empty), 0D), Tuple.Create(cardInfo.szCardUDID, cardInfo.iCardStatus, cardInfo.fCurrentAmount))
+        Assert.Equal(Tuple.Create("", CInt(ePrepaidCardStatus.Empty), 0D), State(cardInfo))
         Dim stored As Data_PrepaidCardInfo = Find("J5-A")
-        Assert.Equal(Tuple.Create("", CInt(ePrepaidCardStatus.Empty), 0D), Tuple.Create(stored.szCardUDID, stored.iCardStatus, stored.fCurrentAmount))
+        Assert.Equal(Tuple.Create("", CInt(ePrepaidCardStatus.Empty), 0D), State(stored))
         Assert.Equal({0, 0, 3, 1}, {Count("PrepaidCardHistoryFront", udid), Count("PrepaidCard_AmountDetailFront", udid), _
                                     Count("PrepaidCardHistory", udid), Count("PrepaidCard_AmountDetail", udid)})
         Dim detail As DataRow = Rows("Select Amount, ReturnDate From PrepaidCard_AmountDetail Where CardUDID = '" & udid & "'").Rows(0)
@@ -137,8 +154,8 @@ Public Class PrepaidCardJobTests
     Public Sub Job6_RegistersCardsContinuingTheLevelsIDs()
         Register(6, "J6-A", "J6-B")
         Register(6, "J6-C")
-        Dim cards As DataTable = Rows("Select CardID, CardStatus, CurrentAmount From PrepaidCardInfo Where ProductLevelID = 6 Order By CardNo")
-        Assert.Equal({1D, 1D, 0D, 2D, 1D, 0D, 3D, 1D, 0D}, cards.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray.Select(Function(v) CDec(v))).ToArray())
+        Assert.Equal({1D, 1D, 0D, 2D, 1D, 0D, 3D, 1D, 0D}, _
+                     Decimals("Select CardID, CardStatus, CurrentAmount From PrepaidCardInfo Where ProductLevelID = 6 Order By CardNo"))
     End Sub
 
     <Fact>
@@ -160,9 +177,7 @@ Public Class PrepaidCardJobTests
     <Fact>
     Public Sub Job9_StatusSetOutsideEmptyAndInUsedIsRefused()
         Register(9, "J9-A")
-        Dim transaction As MySqlTransaction = clsVariable.POSConn.BeginTransaction()
-        PrepaidCardSQL.UpdatePrepaidCardStatus(clsVariable.POSDBUtil, clsVariable.POSConn, transaction, 1, 9, 3, FormatDateTimeForMySQL(Date.Now), 1)
-        transaction.Commit()
+        SetStatus(1, 9, 3)
         Dim cardInfo As Data_PrepaidCardInfo = Find("J9-A")
         Assert.Equal(3, cardInfo.iCardStatus)
         Assert.False(CheckValidForRefillOrReturnAmount(clsVariable, ePrepaidHistoryType.CardReturnAmount, cardInfo, resultText))
@@ -201,11 +216,9 @@ Public Class PrepaidCardJobTests
         Register(12, "E2-EMPTY", "E2-OTHER")
         Dim emptyCard As Data_PrepaidCardInfo = Find("E2-EMPTY")
         Assert.False(Change(emptyCard, 100, ePrepaidHistoryType.CardReturnAmount))
-        Assert.Equal("บัตรยังไม่มีการเติมเงินเลย ทำให้ไม่สามารถทำการคืนเงินได้ กรุณาตรวจสอบบัตรอีกครั้ง", resultText)
+        Assert.Equal(NotToppedUpText, resultText)
 
-        Dim transaction As MySqlTransaction = clsVariable.POSConn.BeginTransaction()
-        PrepaidCardSQL.UpdatePrepaidCardStatus(clsVariable.POSDBUtil, clsVariable.POSConn, transaction, 2, 12, 4, FormatDateTimeForMySQL(Date.Now), 1)
-        transaction.Commit()
+        SetStatus(2, 12, 4)
         Dim otherCard As Data_PrepaidCardInfo = Find("E2-OTHER")
         Assert.False(Change(otherCard, 100, ePrepaidHistoryType.CardTopup))
         Assert.Equal("บัตรไม่อยู่ในสถานะที่สามารถทำการเติมเงินได้ กรุณาตรวจสอบบัตรอีกครั้ง", resultText)
