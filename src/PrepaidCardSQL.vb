@@ -133,7 +133,7 @@ Friend Class PrepaidCardSQL
     Public Shared Function CreateTempTableForListOfCardNo(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal cardNo() As String, ByVal tempTableName As String) As Integer
         Dim mySql, equationSql As String
         Dim isExecuteSql As Boolean
-        Dim i, j As Integer
+        Dim i, j, rowsAdded As Integer
 
         Dim th As New StringBuilder
 
@@ -166,7 +166,7 @@ Friend Class PrepaidCardSQL
                 equationSql = th.ToString
                 If equationSql <> "" Then
                     equationSql = mySql & Mid(equationSql, 1, Len(equationSql) - 2)
-                    dbUtil.sqlExecute(equationSql, objCnn)
+                    rowsAdded += dbUtil.sqlExecute(equationSql, objCnn)
                 End If
 
                 th = New StringBuilder
@@ -179,6 +179,8 @@ Friend Class PrepaidCardSQL
 
             j = j + 1
         Next
+
+        Return rowsAdded
     End Function
 
     Public Shared Function CheckExistForListOfCardNo(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal cardNo() As String, ByVal shopID As Integer) As DataTable
@@ -199,7 +201,7 @@ Friend Class PrepaidCardSQL
         Dim mySql, equationSql As String
         Dim isExecuteSql As Boolean
         Dim rsData As DataTable
-        Dim i, j, nextID As Integer
+        Dim i, j, nextID, rowsAdded As Integer
         Dim th As New StringBuilder
 
         mySql = "Select Max(CardID) + 1 as NewCardID From PrepaidCardInfo Where ProductLevelID = " & shopID
@@ -233,7 +235,7 @@ Friend Class PrepaidCardSQL
                     equationSql = th.ToString
                     If equationSql <> "" Then
                         equationSql = mySql & Mid(equationSql, 1, Len(equationSql) - 2)
-                        dbUtil.sqlExecute(equationSql, objCnn, objTrans)
+                        rowsAdded += dbUtil.sqlExecute(equationSql, objCnn, objTrans)
                     End If
 
                     th = New StringBuilder
@@ -249,5 +251,6 @@ Friend Class PrepaidCardSQL
             Next
         End If
 
+        Return rowsAdded
     End Function
 End Class
