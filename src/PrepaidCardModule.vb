@@ -169,8 +169,8 @@ Module PrepaidCardModule
 
         Dim dtCurrentGroupAmount As DataTable
         Dim i As Integer
-        Dim totalBalanceAmount As Decimal = Decimal.Zero
         Dim totalTopupAmount As Decimal = Decimal.Zero
+        Dim totalReturnAmount As Decimal = Decimal.Zero
 
         Dim topupSequence As Integer
 
@@ -221,16 +221,16 @@ Module PrepaidCardModule
                     'Get summary amount by prepaid type
                     dtCurrentGroupAmount = PrepaidCardSQL.GetSummaryHistoryByPrepaidType(clsVariable.POSDBUtil, clsVariable.POSConn, _
                                                                                          prepaidCardInfo.szCardUDID, True)
+                    totalReturnAmount = Decimal.Zero
                     totalTopupAmount = Decimal.Zero
-                    totalBalanceAmount = Decimal.Zero
                     For i = 0 To dtCurrentGroupAmount.Rows.Count - 1
                         Select Case dtCurrentGroupAmount.Rows(i).Item("PrepaidType")
                             Case ePrepaidHistoryType.CardReturnAmount, ePrepaidHistoryType.CardWriteOff
                                 'Return or Write-Off
-                                totalTopupAmount += Math.Abs(dtCurrentGroupAmount.Rows(i).Item("TotalAmount"))
+                                totalReturnAmount += Math.Abs(dtCurrentGroupAmount.Rows(i).Item("TotalAmount"))
                             Case ePrepaidHistoryType.CardTopup
                                 'Topup
-                                totalBalanceAmount += Math.Abs(dtCurrentGroupAmount.Rows(i).Item("TotalAmount"))
+                                totalTopupAmount += Math.Abs(dtCurrentGroupAmount.Rows(i).Item("TotalAmount"))
                         End Select
                     Next
                 Else
@@ -294,7 +294,7 @@ Module PrepaidCardModule
             If finalizeCard = True Then
                 'Finalize the update amount detail
                 PrepaidCardSQL.FinalizePrepaidCardAmountDetail(clsVariable.POSDBUtil, clsVariable.POSConn, transaction, _
-                                                               prepaidCardInfo.szCardUDID, totalBalanceAmount, totalTopupAmount, _
+                                                               prepaidCardInfo.szCardUDID, totalTopupAmount, totalReturnAmount, _
                                                                prepaidCardInfo.fDepositAmount, "", _
                                                                FormatDateForMySQL(clsUtilData.POSCurrentDate), _
                                                                currentDateTimeMySQL)
