@@ -165,14 +165,14 @@ Module PrepaidCardModule
 
         Dim currentDateTimeMySQL As String
 
-        Dim maxPrepaidAmountDetailID As Integer = 0
+        Dim transactionID As Integer = 0
 
         Dim dtCurrentGroupAmount As DataTable
         Dim i As Integer
         Dim totalTopupAmount As Decimal = Decimal.Zero
         Dim totalReturnAmount As Decimal = Decimal.Zero
 
-        Dim topupSequence As Integer
+        Dim transactionComputerID As Integer
 
         '======== Check for allow to process or not =========
         If CheckValidForRefillOrReturnAmount(clsVariable, prepaidType, prepaidCardInfo, resultText) = False Then
@@ -181,7 +181,7 @@ Module PrepaidCardModule
         End If
         '===================================================
 
-        topupSequence = 0
+        transactionComputerID = 0
         Select Case prepaidType
             Case ePrepaidHistoryType.CardReturnAmount, ePrepaidHistoryType.CardWriteOff
                 ' Returns and write-offs are stored as negative amounts, so the same addition
@@ -279,7 +279,7 @@ Module PrepaidCardModule
             PrepaidCardSQL.InsertPrepaidCardHistoryFront(clsVariable.POSDBUtil, clsVariable.POSConn, transaction, _
                                                          prepaidCardInfo.iCardID, prepaidCardInfo.iCardProductLevelID, newUDID, _
                                                          updateAmount, prepaidCardInfo.fCurrentAmount, prepaidType, _
-                                                         maxPrepaidAmountDetailID, topupSequence, clsUtilData.POSCurrentSessionID, _
+                                                         transactionID, transactionComputerID, clsUtilData.POSCurrentSessionID, _
                                                          clsUtilData.POSComputerID, "", insertStaffID, _
                                                          currentDateTimeMySQL, insertAtShopID, insertAtComputerID)
 
