@@ -131,11 +131,11 @@ Friend Class PrepaidCardSQL
     End Function
 
     Public Shared Function CreateTempTableForListOfCardNo(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal cardNo() As String, ByVal tempTableName As String) As Integer
-        Dim mySql, equationSql As String
+        Dim mySql, valuesSql As String
         Dim isExecuteSql As Boolean
         Dim i, j, rowsAdded As Integer
 
-        Dim th As New StringBuilder
+        Dim valuesBuilder As New StringBuilder
 
         '----------------表が既に存在する場合は、一度削除する-----------------------
         mySql = "Drop Table If Exists " & tempTableName
@@ -163,19 +163,19 @@ Friend Class PrepaidCardSQL
             End If
 
             If isExecuteSql Then
-                equationSql = th.ToString
-                If equationSql <> "" Then
-                    equationSql = mySql & Mid(equationSql, 1, Len(equationSql) - 2)
-                    rowsAdded += dbUtil.sqlExecute(equationSql, objCnn)
+                valuesSql = valuesBuilder.ToString
+                If valuesSql <> "" Then
+                    valuesSql = mySql & Mid(valuesSql, 1, Len(valuesSql) - 2)
+                    rowsAdded += dbUtil.sqlExecute(valuesSql, objCnn)
                 End If
 
-                th = New StringBuilder
+                valuesBuilder = New StringBuilder
                 j = 0
             End If
 
             If i = cardNo.Length Then Exit For
-            equationSql = "('" & ReplaceSuitableStringForSQL(cardNo(i)) & "'), "
-            th.Append(equationSql)
+            valuesSql = "('" & ReplaceSuitableStringForSQL(cardNo(i)) & "'), "
+            valuesBuilder.Append(valuesSql)
 
             j = j + 1
         Next
@@ -198,11 +198,11 @@ Friend Class PrepaidCardSQL
     End Function
 
     Public Shared Function AddNewPrepaidCardInfo(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal cardNo() As String, ByVal shopID As Integer, ByVal insertStaffID As Integer, ByVal insertDate As String) As Integer
-        Dim mySql, equationSql As String
+        Dim mySql, valuesSql As String
         Dim isExecuteSql As Boolean
         Dim rsData As DataTable
         Dim i, j, nextID, rowsAdded As Integer
-        Dim th As New StringBuilder
+        Dim valuesBuilder As New StringBuilder
 
         mySql = "Select Max(CardID) + 1 as NewCardID From PrepaidCardInfo Where ProductLevelID = " & shopID
         rsData = dbUtil.List(mySql, objCnn, objTrans)
@@ -215,7 +215,7 @@ Friend Class PrepaidCardSQL
             nextID = rsData.Rows(0)("NewCardID")
         End If
 
-        th = New StringBuilder
+        valuesBuilder = New StringBuilder
         mySql = "Insert INTO PrepaidCardInfo(CardID, ProductLevelID, CardNo, CurrentUDID, CardStatus, CreateDate, UpdateDate, CreateStaffID, UpdateStaffID) VALUES"
 
         If cardNo.Length > 0 Then
@@ -232,19 +232,19 @@ Friend Class PrepaidCardSQL
                 End If
 
                 If isExecuteSql Then
-                    equationSql = th.ToString
-                    If equationSql <> "" Then
-                        equationSql = mySql & Mid(equationSql, 1, Len(equationSql) - 2)
-                        rowsAdded += dbUtil.sqlExecute(equationSql, objCnn, objTrans)
+                    valuesSql = valuesBuilder.ToString
+                    If valuesSql <> "" Then
+                        valuesSql = mySql & Mid(valuesSql, 1, Len(valuesSql) - 2)
+                        rowsAdded += dbUtil.sqlExecute(valuesSql, objCnn, objTrans)
                     End If
 
-                    th = New StringBuilder
+                    valuesBuilder = New StringBuilder
                     j = 0
                 End If
 
                 If i = cardNo.Length Then Exit For
-                equationSql = "(" & nextID & ", " & shopID & ", '" & ReplaceSuitableStringForSQL(cardNo(i)) & "', '', " & 1 & ", " & insertDate & ", " & insertDate & ", " & insertStaffID & ", " & insertStaffID & "), "
-                th.Append(equationSql)
+                valuesSql = "(" & nextID & ", " & shopID & ", '" & ReplaceSuitableStringForSQL(cardNo(i)) & "', '', " & 1 & ", " & insertDate & ", " & insertDate & ", " & insertStaffID & ", " & insertStaffID & "), "
+                valuesBuilder.Append(valuesSql)
 
                 nextID = nextID + 1
                 j = j + 1
