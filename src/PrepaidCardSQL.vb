@@ -243,7 +243,7 @@ Friend Class PrepaidCardSQL
                 End If
 
                 If i = cardNo.Length Then Exit For
-                valuesSql = "(" & nextID & ", " & shopID & ", '" & ReplaceSuitableStringForSQL(cardNo(i)) & "', '', " & 1 & ", " & insertDate & ", " & insertDate & ", " & insertStaffID & ", " & insertStaffID & "), "
+                valuesSql = "(" & nextID & ", " & shopID & ", '" & ReplaceSuitableStringForSQL(cardNo(i)) & "', '', " & ePrepaidCardStatus.Empty & ", " & insertDate & ", " & insertDate & ", " & insertStaffID & ", " & insertStaffID & "), "
                 valuesBuilder.Append(valuesSql)
 
                 nextID = nextID + 1
