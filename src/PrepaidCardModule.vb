@@ -11,7 +11,7 @@ Module PrepaidCardModule
 
 #Region "Search Card Info"
 
-    'Search card info by card no - public - pass
+    'Search card info by card no
     Friend Function SearchCardInfoFromCardNoProcess(ByVal clsVariable As ClassGlobalVariable, _
                                                     ByVal cardNo As String, _
                                                     ByRef prepaidCardInfo As Data_PrepaidCardInfo, _
@@ -28,7 +28,7 @@ Module PrepaidCardModule
 
     End Function
 
-    'Search card info by card id - pass
+    'Search card info by card id
     Friend Function SearchCardInfoFromCardIDProcess(ByVal clsVariable As ClassGlobalVariable, _
                                                     ByVal cardID As Integer, _
                                                     ByVal cardProductLevelID As Integer, _
@@ -45,7 +45,7 @@ Module PrepaidCardModule
 
     End Function
 
-    'Insert prepaid card information - pass
+    'Insert prepaid card information
     Friend Function InsertPrepaidCardInfo(ByVal clsVariable As ClassGlobalVariable, _
                                           ByVal dtCardInfo As DataTable, _
                                           ByRef cardInfo As Data_PrepaidCardInfo, _
@@ -146,7 +146,7 @@ Module PrepaidCardModule
 
     End Function
 
-    'Refill or return card amount - pass
+    'Refill or return card amount
     Friend Function RefillOrReturnAmountInPrepaidCardProcess(ByVal clsVariable As ClassGlobalVariable, _
                                                              ByVal updateAmount As Decimal, _
                                                              ByVal prepaidType As Integer, _
